@@ -132,6 +132,7 @@ Public Class STLWinSvc
 
         Dim fi As New FileInfo(NomArch)
 
+        Context.Response.StatusCode = 200
         Select Case fi.Extension
             Case ".ico"
                 Using bm As New Bitmap(NomArch)
@@ -175,7 +176,6 @@ Public Class STLWinSvc
                 End Using
         End Select
 
-        Context.Response.StatusCode = 200
         Context.Response.OutputStream.Close()
 
     End Sub
@@ -265,10 +265,10 @@ Public Class STLWinSvc
             Context.Response.AddHeader("Cache-Control", "no-cache, no-store, must-revalidate") ' HTTP 1.1.
             Context.Response.AddHeader("Pragma", "no-cache") ' HTTP 1.0.
             Context.Response.AddHeader("Expires", "0")
+            Context.Response.StatusCode = 200
             Using fs As New FileStream(NomArch, FileMode.Open)
                 CopyStream(fs, Context.Response.OutputStream)
             End Using
-            Context.Response.StatusCode = 200
             Context.Response.OutputStream.Close()
 
         Catch ex As Exception
@@ -398,10 +398,10 @@ Public Class STLWinSvc
             Dim StFinTbjSnl As Glb.wenStFinTbjSnl_Enum = PmtDic("StFinTbjSnl") : IdAux = "StFinTbjSnl"
             Dim StmFin As Date
             Dim StmFinTxt As String = PmtDic("StmFin") : IdAux = "StmFin"
-            StmFin = Date.ParseExact(StmFinTxt, "yyyyMMdd hh:mm:ss tt", Globalization.DateTimeFormatInfo.InvariantInfo)
+            StmFin = Date.ParseExact(StmFinTxt, "yyyyMMdd hh:mm:ss tt", System.Globalization.DateTimeFormatInfo.InvariantInfo)
             Dim StmIni As Date
             Dim StmIniTxt As String = PmtDic("StmIni") : IdAux = "StmIni"
-            StmIni = Date.ParseExact(StmIniTxt, "yyyyMMdd hh:mm:ss tt", Globalization.DateTimeFormatInfo.InvariantInfo)
+            StmIni = Date.ParseExact(StmIniTxt, "yyyyMMdd hh:mm:ss tt", System.Globalization.DateTimeFormatInfo.InvariantInfo)
             Dim TipPbc As Glb.wenTipPbc_Enum = PmtDic("TipPbc") : IdAux = "TipPbc"
             SQL.LogTbjSnlIfo_Anx(BdPbc, BdPbc, BdScp, Mns, StFinTbjSnl, StmFin, StmIni, TipPbc, Glb.wenTipTbjSnl_Enum.NtfStl, BdStlAnx, Err)
 
@@ -572,9 +572,9 @@ Public Class STLWinSvc
         Return sb.ToString
     End Function
     Private Function EsArch_Chk(Pth As String, ByRef NomArch As String) As Boolean
-        Dim UrlDecode As String = HttpUtility.UrlDecode(Pth.Replace("/", "\"))
+        Dim UrlDecode As String = HttpUtility.UrlDecode(Pth.Replace("/", Path.DirectorySeparatorChar))
 
-        If UrlDecode.IndexOf("\") = 0 Then
+        If UrlDecode.IndexOf(Path.DirectorySeparatorChar) = 0 Then
             UrlDecode = UrlDecode.Substring(1)
         End If
 
@@ -591,8 +591,8 @@ Public Class STLWinSvc
         Try
             Dim outBuf() As Byte
             outBuf = System.Text.Encoding.Default.GetBytes(EsOk)
-            context.Response.OutputStream.Write(outBuf, 0, outBuf.Length)
             context.Response.StatusCode = 200
+            context.Response.OutputStream.Write(outBuf, 0, outBuf.Length)
             context.Response.OutputStream.Close()
         Catch ex As Exception
             Console.WriteLine(ex.Message)
@@ -605,8 +605,8 @@ Public Class STLWinSvc
         Try
             Dim outBuf() As Byte
             outBuf = System.Text.Encoding.Default.GetBytes(Rsp)
-            context.Response.OutputStream.Write(outBuf, 0, outBuf.Length)
             context.Response.StatusCode = 200
+            context.Response.OutputStream.Write(outBuf, 0, outBuf.Length)
             context.Response.OutputStream.Close()
         Catch ex As Exception
             Console.WriteLine(ex.Message)
@@ -619,8 +619,8 @@ Public Class STLWinSvc
         Try
             Dim outBuf() As Byte
             outBuf = System.Text.Encoding.Default.GetBytes(Txt)
-            context.Response.OutputStream.Write(outBuf, 0, outBuf.Length)
             context.Response.StatusCode = 200
+            context.Response.OutputStream.Write(outBuf, 0, outBuf.Length)
             context.Response.OutputStream.Close()
         Catch ex As Exception
             Console.WriteLine(ex.Message)

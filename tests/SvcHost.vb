@@ -1,0 +1,80 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Http
+Imports System.Net.Sockets
+
+''' <summary>
+''' Runs STLWinSvc.exe under mono-service from a folder of its own, with a CFG.xml on a free port.
+''' </summary>
+Public Class SvcHost
+    Implements IDisposable
+
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "stl-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Port As Integer
+    Public ReadOnly Http As New HttpClient With {.Timeout = TimeSpan.FromSeconds(20)}
+
+    Public Sub New()
+        Dim Lsn As New TcpListener(IPAddress.Loopback, 0)
+        Lsn.Start()
+        Port = CType(Lsn.LocalEndpoint, IPEndPoint).Port
+        Lsn.Stop()
+        Dim Src As String = AppDomain.CurrentDomain.BaseDirectory
+        Directory.CreateDirectory(Path.Combine(Dir, "base"))
+        File.Copy(Path.Combine(Src, "STLWinSvc.exe"), Path.Combine(Dir, "STLWinSvc.exe"))
+        For Each Arch As String In Directory.GetFiles(Path.Combine(Src, "base"))
+            File.Copy(Arch, Path.Combine(Dir, "base", Path.GetFileName(Arch)))
+        Next
+        Dim Cfg As New CFG With {.PrtoSvcW = Port.ToString()}
+        Cfg.Sz(Path.Combine(Dir, "CFG.xml"))
+        Start()
+    End Sub
+
+    Public ReadOnly Property LockFile As String
+        Get
+            Return Path.Combine(Dir, "stl.lock")
+        End Get
+    End Property
+
+    Public Sub Start()
+        Dim Psi As New ProcessStartInfo("mono-service", String.Format("-l:""{0}"" ""{1}""", LockFile, Path.Combine(Dir, "STLWinSvc.exe"))) With {.UseShellExecute = False}
+        Psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Process.Start(Psi).WaitForExit()
+        Dim Fin As Date = Now.AddSeconds(30)
+        Do Until Answers()
+            If Now > Fin Then Throw New TimeoutException("STLWinSvc did not answer on port " & Port)
+            Threading.Thread.Sleep(200)
+        Loop
+    End Sub
+
+    Public Function Answers() As Boolean
+        Try
+            Return Http.GetStringAsync(Url("/stsobt")).Result = "True"
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    Public Sub [Stop]()
+        If Not File.Exists(LockFile) Then Exit Sub
+        Process.Start("kill", "-TERM " & File.ReadAllText(LockFile).Trim()).WaitForExit()
+        Dim Fin As Date = Now.AddSeconds(20)
+        Do While File.Exists(LockFile) AndAlso Now < Fin
+            Threading.Thread.Sleep(100)
+        Loop
+    End Sub
+
+    Public Function Url(ByVal Pth As String) As String
+        Return String.Format("http://127.0.0.1:{0}{1}", Port, Pth)
+    End Function
+
+    Public Function GetText(ByVal Pth As String) As String
+        Return Http.GetStringAsync(Url(Pth)).Result
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        [Stop]()
+        Http.Dispose()
+        Directory.Delete(Dir, True)
+    End Sub
+
+End Class
