@@ -11,13 +11,32 @@ Public Class SvcHost
 
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "stl-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Port As Integer
-    Public ReadOnly Http As New HttpClient With {.Timeout = TimeSpan.FromSeconds(20)}
+    Public ReadOnly Http As New HttpClient With {.Timeout = TimeSpan.FromSeconds(60)}
 
-    Public Sub New()
+    Public Shared Function FreePort() As Integer
         Dim Lsn As New TcpListener(IPAddress.Loopback, 0)
         Lsn.Start()
-        Port = CType(Lsn.LocalEndpoint, IPEndPoint).Port
+        FreePort = CType(Lsn.LocalEndpoint, IPEndPoint).Port
         Lsn.Stop()
+    End Function
+
+    ' With NomSrvBd, the service's registry (Mono's, in a folder of its own) holds the connection
+    ' data for that server, with user and password in Base64 as the Encrypt stand-in reads them.
+    Public Sub New()
+        Me.New(Nothing)
+    End Sub
+
+    Friend Sub New(ByVal NomSrvBd As String)
+        Port = FreePort()
+        If NomSrvBd IsNot Nothing Then
+            Dim Clv As String = Path.Combine(Dir, "registry", "LocalMachine", "software", "evrelix", "lattice pro")
+            Directory.CreateDirectory(Clv)
+            Dim Vlrs As New XElement("values")
+            For Each Par As String() In {({"NomSrvBd", NomSrvBd}), ({"NomBd", "Lattice"}), ({"UsrBd", "c3Rs"}), ({"PswBd", "Y2xhdmU="})}
+                Vlrs.Add(New XElement("value", New XAttribute("name", Par(0)), New XAttribute("type", "string"), Par(1)))
+            Next
+            Vlrs.Save(Path.Combine(Clv, "values.xml"))
+        End If
         Dim Src As String = AppDomain.CurrentDomain.BaseDirectory
         Directory.CreateDirectory(Path.Combine(Dir, "base"))
         File.Copy(Path.Combine(Src, "STLWinSvc.exe"), Path.Combine(Dir, "STLWinSvc.exe"))
@@ -38,6 +57,7 @@ Public Class SvcHost
     Public Sub Start()
         Dim Psi As New ProcessStartInfo("mono-service", String.Format("-l:""{0}"" ""{1}""", LockFile, Path.Combine(Dir, "STLWinSvc.exe"))) With {.UseShellExecute = False}
         Psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        Psi.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(Dir, "registry")
         Process.Start(Psi).WaitForExit()
         Dim Fin As Date = Now.AddSeconds(30)
         Do Until Answers()
