@@ -12,7 +12,7 @@ Public Class STL_WinSvcCtl
 
         ' Añadir cualquier inicialización tras la llamada a InitializeComponent().
         _NomRutApp = My.Application.Info.DirectoryPath
-        _NomArchCfg = IO.Path.Combine(_NomRutApp, "Cfg.xml")
+        _NomArchCfg = IO.Path.Combine(_NomRutApp, "CFG.xml")
         _Cfg = New CFG()
         ' The instance created just above only serves to call Dz. Its result replaces it.
         _Cfg = _Cfg.Dz(_NomArchCfg)
@@ -83,7 +83,7 @@ Public Class STL_WinSvcCtl
         _Tray.Visible = False
         Application.Exit()
     End Sub
-    Private Sub Sal_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles toolSal.Click
+    Private Sub Sal_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles toolSal.Click, ctxSal.Click
         Sal()
     End Sub
     Private Sub Scr_Mdo()

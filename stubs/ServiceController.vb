@@ -1,0 +1,72 @@
+' Stand-in for the Windows service control manager (System.ServiceProcess.ServiceController),
+' compiled into STL_WinSvcCtl in place of System.ServiceProcess.dll when not on Windows: Mono's
+' ServiceController throws NotImplementedException on Linux. The service <name>.exe runs under
+' mono-service from the folder of this assembly, with its lock file <name>.lock there; it is Running
+' while that file names a live process. Stop sends SIGTERM, and mono-service calls OnStop.
+Imports System.IO
+
+Namespace Global.System.ServiceProcess
+
+    Public Enum ServiceControllerStatus
+        Stopped = 1
+        StopPending = 3
+        Running = 4
+        PausePending = 6
+        Paused = 7
+    End Enum
+
+    Public Class ServiceController
+
+        Private ReadOnly _Nom As String
+        Private ReadOnly _Dir As String = Path.GetDirectoryName(GetType(ServiceController).Assembly.Location)
+        Private _St As ServiceControllerStatus?
+
+        Public Sub New(ByVal name As String)
+            _Nom = name
+        End Sub
+
+        Private ReadOnly Property LockFile As String
+            Get
+                Return Path.Combine(_Dir, _Nom & ".lock")
+            End Get
+        End Property
+
+        ' The status is read once and kept until Refresh, as the service control manager's is.
+        Public ReadOnly Property Status As ServiceControllerStatus
+            Get
+                If Not _St.HasValue Then _St = If(Pid() > 0, ServiceControllerStatus.Running, ServiceControllerStatus.Stopped)
+                Return _St.Value
+            End Get
+        End Property
+
+        Public Sub Refresh()
+            _St = Nothing
+        End Sub
+
+        Public Sub Start()
+            ' mono-service does not start while a lock file stands, even one left by a dead process.
+            If Pid() = 0 Then File.Delete(LockFile)
+            Dim Psi As New ProcessStartInfo("mono-service", String.Format("-l:""{0}"" ""{1}""", LockFile, Path.Combine(_Dir, _Nom & ".exe")))
+            Psi.UseShellExecute = False
+            Process.Start(Psi).WaitForExit()
+        End Sub
+
+        Public Sub [Stop]()
+            Process.Start("kill", "-TERM " & Pid()).WaitForExit()
+        End Sub
+
+        ' The process that the lock file names, or 0 when there is none alive.
+        Private Function Pid() As Integer
+            Dim Nro As Integer
+            If Not File.Exists(LockFile) OrElse Not Integer.TryParse(File.ReadAllText(LockFile).Trim(), Nro) Then Return 0
+            Try
+                Process.GetProcessById(Nro).Dispose()
+                Return Nro
+            Catch ex As ArgumentException
+                Return 0
+            End Try
+        End Function
+
+    End Class
+
+End Namespace
