@@ -51,8 +51,11 @@ Namespace Global.System.ServiceProcess
             Process.Start(Psi).WaitForExit()
         End Sub
 
+        ' As the service control manager does, a service that is not running can't be stopped.
         Public Sub [Stop]()
-            Process.Start("kill", "-TERM " & Pid()).WaitForExit()
+            Dim Nro As Integer = Pid()
+            If Nro = 0 Then Throw New InvalidOperationException(String.Format("Service {0} is not running.", _Nom))
+            Process.Start("kill", "-TERM " & Nro).WaitForExit()
         End Sub
 
         ' The process that the lock file names, or 0 when there is none alive.
