@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Net
-Imports System.Net.Http
 Imports System.Windows.Forms
 Imports Xunit
 
@@ -23,22 +22,6 @@ Public Class CtlTests
         Return Frm
     End Function
 
-    ' Whether the service answers on the port, waiting a while for the answer that is expected.
-    Private Function Answers(ByVal Esperado As Boolean) As Boolean
-        Dim Fin As Date = Now.AddSeconds(20)
-        Using Http As New HttpClient
-            Do
-                Try
-                    Answers = Http.GetStringAsync(String.Format("http://127.0.0.1:{0}/stsobt", Port)).Result = "True"
-                Catch ex As Exception
-                    Answers = False
-                End Try
-                If Answers = Esperado OrElse Now > Fin Then Exit Function
-                Threading.Thread.Sleep(200)
-            Loop
-        End Using
-    End Function
-
     <Fact> Public Sub OpensWithCfgAndStoppedState()
         Using Frm As STL_WinSvcCtl = Abrir(True)
             Assert.Equal(Port.ToString(), Frm.txtPrto.Text)
@@ -51,7 +34,7 @@ Public Class CtlTests
     <Fact> Public Sub IniciarStartsTheService()
         Using Frm As STL_WinSvcCtl = Abrir(False)
             Frm.toolIniSvc.PerformClick()
-            Assert.True(Answers(True))
+            Assert.True(SvcHost.Answers(Port, True))
             Assert.Equal({False, True, False, True}, {Frm.toolIniSvc.Enabled, Frm.toolDetSvc.Enabled, Frm.mnuIni.Enabled, Frm.mnuDet.Enabled})
         End Using
     End Sub
@@ -59,9 +42,9 @@ Public Class CtlTests
     <Fact> Public Sub DetenerStopsTheService()
         Using Frm As STL_WinSvcCtl = Abrir(False)
             Frm.ctxIni.PerformClick()
-            Assert.True(Answers(True))
+            Assert.True(SvcHost.Answers(Port, True))
             Frm.mnuDet.PerformClick()
-            Assert.False(Answers(False))
+            Assert.False(SvcHost.Answers(Port, False))
             Assert.Equal({True, False, True, False}, {Frm.toolIniSvc.Enabled, Frm.toolDetSvc.Enabled, Frm.mnuIni.Enabled, Frm.mnuDet.Enabled})
         End Using
     End Sub

@@ -59,19 +59,23 @@ Public Class SvcHost
         Psi.EnvironmentVariables("MONO_IOMAP") = "all"
         Psi.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(Dir, "registry")
         Process.Start(Psi).WaitForExit()
-        Dim Fin As Date = Now.AddSeconds(30)
-        Do Until Answers()
-            If Now > Fin Then Throw New TimeoutException("STLWinSvc did not answer on port " & Port)
-            Threading.Thread.Sleep(200)
-        Loop
+        If Not Answers(Port, True) Then Throw New TimeoutException("STLWinSvc did not answer on port " & Port)
     End Sub
 
-    Public Function Answers() As Boolean
-        Try
-            Return Http.GetStringAsync(Url("/stsobt")).Result = "True"
-        Catch ex As Exception
-            Return False
-        End Try
+    ' Whether a service answers /stsobt on the port, waiting a while for the answer that is expected.
+    Public Shared Function Answers(ByVal Port As Integer, ByVal Esperado As Boolean) As Boolean
+        Dim Fin As Date = Now.AddSeconds(30)
+        Using Http As New HttpClient
+            Do
+                Try
+                    Answers = Http.GetStringAsync(String.Format("http://127.0.0.1:{0}/stsobt", Port)).Result = "True"
+                Catch ex As Exception
+                    Answers = False
+                End Try
+                If Answers = Esperado OrElse Now > Fin Then Exit Function
+                Threading.Thread.Sleep(200)
+            Loop
+        End Using
     End Function
 
     Public Sub [Stop]()

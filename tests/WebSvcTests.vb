@@ -80,10 +80,10 @@ Public Class SvcStartStopTests
 
     <Fact> Public Sub StartsOnConfiguredPortAndStopsOnSigterm()
         Using Svc As New SvcHost()
-            Assert.True(Svc.Answers())
+            Assert.True(SvcHost.Answers(Svc.Port, True))
             Svc.Stop()
             Assert.False(File.Exists(Svc.LockFile))
-            Assert.False(Svc.Answers())
+            Assert.False(SvcHost.Answers(Svc.Port, False))
         End Using
     End Sub
 

@@ -8,7 +8,6 @@ Imports System.Threading
 Public Class DalrenixWebSvc
 
     Private _Lsn As New HttpListener
-    Private _Hlo As Thread
 
     Public Event RequestReceived(ByVal sender As Object, ByVal context As HttpListenerContext)
 
@@ -24,9 +23,9 @@ Public Class DalrenixWebSvc
 
     Public Sub Start()
         _Lsn.Start()
-        _Hlo = New Thread(AddressOf Req_Esc)
-        _Hlo.IsBackground = True
-        _Hlo.Start()
+        Dim Hlo As New Thread(AddressOf Req_Esc)
+        Hlo.IsBackground = True
+        Hlo.Start()
     End Sub
 
     Public Sub [Stop]()
