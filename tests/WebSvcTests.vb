@@ -20,10 +20,17 @@ Public Class WebSvcTests
         Assert.Contains("Versión: 1.0.0", Html)
     End Sub
 
+    ' Only files of its folder: one beside it, named through "..", is not found.
     <Fact> Public Sub ServesFilesOfItsFolder()
         Assert.Contains(".cont", Svc.GetText("/Base/Base.css"))
         Dim Png As Byte() = Svc.Http.GetByteArrayAsync(Svc.Url("/Base/Dalrenix%20Informatica%20Logo%20300x85.png")).Result
         Assert.Equal("PNG", Text.Encoding.ASCII.GetString(Png, 1, 3))
+        File.WriteAllText(Svc.Dir & ".txt", "x")
+        Try
+            Assert.Equal(HttpStatusCode.NotFound, Svc.Http.GetAsync(Svc.Url("/..%2F" & Path.GetFileName(Svc.Dir) & ".txt")).Result.StatusCode)
+        Finally
+            File.Delete(Svc.Dir & ".txt")
+        End Try
     End Sub
 
     <Fact> Public Sub StatusProbeAnswersTrue()
@@ -40,15 +47,17 @@ Public Class WebSvcTests
         Assert.Contains("checked", Svc.GetText("/cfg"))
     End Sub
 
-    ' The listing filters by wildcards, formats sizes, and its file links carry names URL-encoded
-    ' with '+' for spaces, which the download decodes.
+    ' The listing filters by wildcards, formats sizes, shows the folder as text, and its links carry
+    ' paths URL-encoded with '+' for spaces, which the subfolder's listing and the download decode.
     <Fact> Public Sub ListingLinksDownloadTheFiles()
-        Dim Dir As String = Path.Combine(Svc.Dir, "lst")
-        Directory.CreateDirectory(Path.Combine(Dir, "sub"))
+        Dim Dir As String = Path.Combine(Svc.Dir, "lst & <b>")
+        Directory.CreateDirectory(Path.Combine(Dir, "sub #1"))
         File.WriteAllText(Path.Combine(Dir, "a b.txt"), New String("x"c, 1536))
         File.WriteAllText(Path.Combine(Dir, "c.log"), "c")
         Dim Html As String = Svc.GetText("/list?Dir=" & HttpUtility.UrlEncode(Dir) & "&Flt=*.txt")
-        Assert.Contains(String.Format("/list?Dir={0}/sub'", Dir), Html)
+        Assert.Contains("Contenido de " & HttpUtility.HtmlEncode(Dir) & "</h4>", Html)
+        Dim Sub1 As String = Regex.Match(Html, "href='([^']*list\?Dir[^']*)'").Groups(1).Value
+        Assert.Contains("Contenido de " & HttpUtility.HtmlEncode(Path.Combine(Dir, "sub #1")) & "</h4>", Svc.Http.GetStringAsync(Sub1).Result)
         Assert.Contains("1.5 Kb", Html)
         Assert.DoesNotContain("c.log", Html)
         Dim Lnk As String = Regex.Match(Html, "href='([^']*archobt[^']*)'").Groups(1).Value

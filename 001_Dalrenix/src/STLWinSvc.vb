@@ -227,7 +227,7 @@ Public Class STLWinSvc
             .AppendLine("<br/>")
 
             .AppendLine("")
-            .AppendFormat("{0:dd/MM/yyyy hh:mm:ss}", Now.ToString)
+            .AppendFormat("{0:dd/MM/yyyy hh:mm:ss}", Now)
             .AppendLine("<br/>")
             .AppendFormat("Versión: {0}.{1}.{2}", My.Application.Info.Version.Major, My.Application.Info.Version.Minor, My.Application.Info.Version.Build)
             .AppendLine("</div>")
@@ -473,7 +473,7 @@ Public Class STLWinSvc
         host = context.Request.Headers.GetValues("Host")(0)
 
         If Not (String.IsNullOrEmpty(host)) Then
-            Link = String.Format("http://{0}", host)
+            Link = String.Format("http://{0}", HttpUtility.HtmlEncode(host))
         Else
             Link = ""
         End If
@@ -489,7 +489,7 @@ Public Class STLWinSvc
 
             .AppendLine("  <body>")
             .AppendLine("    <div class='content'>")
-            .AppendFormat("<h4><a href='{2}' class='btn btn-info'><span class='glyphicon glyphicon-home'></span></a> Contenido de {0}</h4>{1}", DirLst, vbCrLf, Link)
+            .AppendFormat("<h4><a href='{2}' class='btn btn-info'><span class='glyphicon glyphicon-home'></span></a> Contenido de {0}</h4>{1}", HttpUtility.HtmlEncode(DirLst), vbCrLf, Link)
             .AppendLine("<table class='table table-striped'>")
 
             .AppendLine("<tr>")
@@ -508,7 +508,7 @@ Public Class STLWinSvc
 
                 '7.3 Tipo
                 .AppendLine("<td>")
-                DirAux = String.Format("<a href='{0}/list?Dir={1}'>{2}</a>", Link, SubDir, My.Computer.FileSystem.GetName(SubDir))
+                DirAux = String.Format("<a href='{0}/list?Dir={1}'>{2}</a>", Link, HttpUtility.UrlEncode(SubDir), My.Computer.FileSystem.GetName(SubDir))
                 .AppendLine(DirAux)
                 .AppendLine("</td>")
 
@@ -522,7 +522,7 @@ Public Class STLWinSvc
                 .AppendLine("&nbsp;")
                 .AppendLine("</td>")
 
-                .AppendFormat("<td align='center'><a href='{0}/list?Dir={1}' class='btn btn-primary'></a></td>{2}", Link, SubDir, vbCrLf)
+                .AppendFormat("<td align='center'><a href='{0}/list?Dir={1}' class='btn btn-primary'></a></td>{2}", Link, HttpUtility.UrlEncode(SubDir), vbCrLf)
                 .AppendLine("  </td>")
 
                 .AppendLine("</tr>")
@@ -547,7 +547,7 @@ Public Class STLWinSvc
 
                 '7.3 Tipo
                 .AppendLine("<td>")
-                .AppendFormat("<td><a href='{0}/archobt?Arch={1}'>{2}</a></td>{3}", Link, Path.Combine(PthDir, HttpUtility.UrlEncode(NomArchAux)), NomArchAux, vbCrLf)
+                .AppendFormat("<td><a href='{0}/archobt?Arch={1}'>{2}</a></td>{3}", Link, HttpUtility.UrlEncode(Path.Combine(PthDir, NomArchAux)), NomArchAux, vbCrLf)
 
                 '7.4 Fecha
                 .AppendFormat("<td class='der'>{1}</td>{0}", vbCrLf, InfArchAux.CreationTime)
@@ -572,15 +572,16 @@ Public Class STLWinSvc
         Return sb.ToString
     End Function
     Private Function EsArch_Chk(Pth As String, ByRef NomArch As String) As Boolean
-        Dim UrlDecode As String = HttpUtility.UrlDecode(Pth.Replace("/", Path.DirectorySeparatorChar))
+        Dim UrlDecode As String = HttpUtility.UrlDecode(Pth).Replace("\", "/").Replace("/", Path.DirectorySeparatorChar)
 
         If UrlDecode.IndexOf(Path.DirectorySeparatorChar) = 0 Then
             UrlDecode = UrlDecode.Substring(1)
         End If
 
-        Dim PthArch As String = Path.Combine(_SvcWPth, UrlDecode)
+        'Solo se sirven archivos dentro de la carpeta del servicio
+        Dim PthArch As String = Path.GetFullPath(Path.Combine(_SvcWPth, UrlDecode))
 
-        If File.Exists(PthArch) Then
+        If PthArch.StartsWith(_SvcWPth & Path.DirectorySeparatorChar) AndAlso File.Exists(PthArch) Then
             NomArch = PthArch
             Return True
         Else
@@ -735,15 +736,19 @@ Public Class STLWinSvc
 
                     Case "cfg"
                         Cmd_Cfg(context)
+                        EsResPro = True
 
                     Case "cfggrd"
                         Cmd_CfgGrd(context, PmtDic)
+                        EsResPro = True
 
                     Case "list"
                         Cmd_List(context, PmtDic)
+                        EsResPro = True
 
                     Case "logsnl"
                         Cmd_LogSnlStlAnx(context, PmtDic)
+                        EsResPro = True
 
                     Case "stsobt"
                         RspHTTP_Escr(context, True)
@@ -755,6 +760,11 @@ Public Class STLWinSvc
 
             Next
 
+            'Ni archivo ni comando: respondo 404 para no dejar la conexión abierta
+            If Not EsResPro Then
+                context.Response.StatusCode = 404
+                context.Response.OutputStream.Close()
+            End If
 
         Catch Ex As Exception
             Dim Dsr As String = String.Format("{0}{1}", Ex.Message, vbCrLf)
