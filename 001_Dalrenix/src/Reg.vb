@@ -22,8 +22,11 @@ Public Class Reg
 
         VlrClv = ""
 
-        ' VlrOms is returned when the value is missing, and the result is trimmed.
-        Return RKey.GetValue(ValueKey, VlrOms).ToString.Trim()
+        ' VlrOms is returned when the value is missing, and the result is trimmed. The key is
+        ' closed on the way out.
+        Using RKey
+            Return RKey.GetValue(ValueKey, VlrOms).ToString.Trim()
+        End Using
     End Function
 #End Region
 #End Region
