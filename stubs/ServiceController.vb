@@ -1,14 +1,17 @@
 ' Stand-in for the Windows service control manager (System.ServiceProcess.ServiceController),
 ' compiled into STL_WinSvcCtl in place of System.ServiceProcess.dll when not on Windows: Mono's
-' ServiceController throws NotImplementedException on Linux. The service <name>.exe runs under
-' mono-service from the folder of this assembly, with its lock file <name>.lock there; it is Running
-' while that file names a live process. Stop sends SIGTERM, and mono-service calls OnStop.
+' ServiceController throws NotImplementedException on Linux. The service is installed when <name>.exe
+' stands in the folder of this assembly, and runs under mono-service from there, with its lock file
+' <name>.lock beside it; it is Running while that file names a live process, and StartPending while
+' the mono-service that Start began runs without one; Status throws when <name>.exe is missing. Stop
+' sends SIGTERM, and mono-service calls OnStop.
 Imports System.IO
 
 Namespace Global.System.ServiceProcess
 
     Public Enum ServiceControllerStatus
         Stopped = 1
+        StartPending = 2
         StopPending = 3
         Running = 4
         PausePending = 6
@@ -20,6 +23,7 @@ Namespace Global.System.ServiceProcess
         Private ReadOnly _Nom As String
         Private ReadOnly _Dir As String = Path.GetDirectoryName(GetType(ServiceController).Assembly.Location)
         Private _St As ServiceControllerStatus?
+        Private _Prc As Process
 
         Public Sub New(ByVal name As String)
             _Nom = name
@@ -34,7 +38,8 @@ Namespace Global.System.ServiceProcess
         ' The status is read once and kept until Refresh, as the service control manager's is.
         Public ReadOnly Property Status As ServiceControllerStatus
             Get
-                If Not _St.HasValue Then _St = If(Pid() > 0, ServiceControllerStatus.Running, ServiceControllerStatus.Stopped)
+                If Not File.Exists(Path.Combine(_Dir, _Nom & ".exe")) Then Throw New InvalidOperationException(String.Format("Service {0} was not found.", _Nom))
+                If Not _St.HasValue Then _St = If(Pid() > 0, ServiceControllerStatus.Running, If(_Prc IsNot Nothing AndAlso Not _Prc.HasExited, ServiceControllerStatus.StartPending, ServiceControllerStatus.Stopped))
                 Return _St.Value
             End Get
         End Property
@@ -46,9 +51,11 @@ Namespace Global.System.ServiceProcess
         Public Sub Start()
             ' mono-service does not start while a lock file stands, even one left by a dead process.
             If Pid() = 0 Then File.Delete(LockFile)
-            Dim Psi As New ProcessStartInfo("mono-service", String.Format("-l:""{0}"" ""{1}""", LockFile, Path.Combine(_Dir, _Nom & ".exe")))
+            ' mono-service.exe runs in the foreground, so its process is the service's. The mono-service
+            ' script is not used: it splits paths with spaces.
+            Dim Psi As New ProcessStartInfo("mono", String.Format("""{0}"" -l:""{1}"" ""{2}""", Path.Combine(Runtime.InteropServices.RuntimeEnvironment.GetRuntimeDirectory(), "mono-service.exe"), LockFile, Path.Combine(_Dir, _Nom & ".exe")))
             Psi.UseShellExecute = False
-            Process.Start(Psi).WaitForExit()
+            _Prc = Process.Start(Psi)
         End Sub
 
         ' As the service control manager does, a service that is not running can't be stopped.

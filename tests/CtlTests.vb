@@ -49,6 +49,35 @@ Public Class CtlTests
         End Using
     End Sub
 
+    ' Without STLWinSvc.exe the service is not installed, and the form still opens. A service that
+    ' stops while it starts (here the mono that runs it exits at once) ends Iniciar with the error,
+    ' whose message box is closed as it opens. The tests run one at a time, as this one moves files.
+    <Fact> Public Sub MissingOrFailingServiceIsReported()
+        Dim Exe As String = Path.Combine(Dir, "STLWinSvc.exe")
+        File.Move(Exe, Exe & ".bak")
+        Try
+            Using Frm As STL_WinSvcCtl = Abrir(False)
+                Assert.Equal(Port.ToString(), Frm.txtPrto.Text)
+            End Using
+        Finally
+            File.Move(Exe & ".bak", Exe)
+        End Try
+        Dim Bin As String = Directory.CreateDirectory(Path.Combine(Dir, "falla")).FullName
+        Process.Start("ln", String.Format("-sf /bin/false ""{0}/mono""", Bin)).WaitForExit()
+        Dim Pth As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", Bin & ":" & Pth)
+        Try
+            Using Frm As STL_WinSvcCtl = Abrir(False), Tmr As New Timer With {.Interval = 200}
+                AddHandler Tmr.Tick, Sub() Application.OpenForms.Cast(Of Form)().Where(Function(F) F IsNot Frm).ToList().ForEach(Sub(F) F.Close())
+                Tmr.Start()
+                Frm.toolIniSvc.PerformClick()
+                Assert.Equal("Error iniciado el Servicio de Windows", Frm.lblMsg.Text)
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("PATH", Pth)
+        End Try
+    End Sub
+
     <Fact> Public Sub GuardarWritesCfgXml()
         Using Frm As STL_WinSvcCtl = Abrir(False)
             Frm.txtPrto.Text = "9700"

@@ -90,33 +90,36 @@ Public Class STL_WinSvcCtl
         If Not _STLSvc Is Nothing Then
             With _STLSvc
                 ' Statuses not listed here, such as StartPending, leave buttons and icons as they
-                ' were.
-                Select Case .Status
-                    Case ServiceProcess.ServiceControllerStatus.Running
-                        toolIniSvc.Enabled = False
-                        toolDetSvc.Enabled = True
-                        mnuIni.Enabled = False
-                        mnuDet.Enabled = True
-                        _Tray.Icon = My.Resources.STL_Play
-                        _Tray.Text = "STL Servicio de Windows (Ejecutandose)"
-                        Me.Icon = My.Resources.STL_Play
-                    Case ServiceProcess.ServiceControllerStatus.Paused, ServiceProcess.ServiceControllerStatus.PausePending
-                        toolIniSvc.Enabled = True
-                        toolDetSvc.Enabled = False
-                        mnuIni.Enabled = True
-                        mnuDet.Enabled = True
-                        _Tray.Icon = My.Resources.STL_Pause
-                        _Tray.Text = "STL Servicio de Windows (Pausa)"
-                        Me.Icon = My.Resources.STL_Pause
-                    Case ServiceProcess.ServiceControllerStatus.Stopped, ServiceProcess.ServiceControllerStatus.StopPending
-                        toolIniSvc.Enabled = True
-                        toolDetSvc.Enabled = False
-                        mnuIni.Enabled = True
-                        mnuDet.Enabled = False
-                        _Tray.Icon = My.Resources.STL_Stop
-                        _Tray.Text = "STL Servicio de Windows (Detenido)"
-                        Me.Icon = My.Resources.STL_Stop
-                End Select
+                ' were. So does a service that is not installed, whose Status throws.
+                Try
+                    Select Case .Status
+                        Case ServiceProcess.ServiceControllerStatus.Running
+                            toolIniSvc.Enabled = False
+                            toolDetSvc.Enabled = True
+                            mnuIni.Enabled = False
+                            mnuDet.Enabled = True
+                            _Tray.Icon = My.Resources.STL_Play
+                            _Tray.Text = "STL Servicio de Windows (Ejecutandose)"
+                            Me.Icon = My.Resources.STL_Play
+                        Case ServiceProcess.ServiceControllerStatus.Paused, ServiceProcess.ServiceControllerStatus.PausePending
+                            toolIniSvc.Enabled = True
+                            toolDetSvc.Enabled = False
+                            mnuIni.Enabled = True
+                            mnuDet.Enabled = True
+                            _Tray.Icon = My.Resources.STL_Pause
+                            _Tray.Text = "STL Servicio de Windows (Pausa)"
+                            Me.Icon = My.Resources.STL_Pause
+                        Case ServiceProcess.ServiceControllerStatus.Stopped, ServiceProcess.ServiceControllerStatus.StopPending
+                            toolIniSvc.Enabled = True
+                            toolDetSvc.Enabled = False
+                            mnuIni.Enabled = True
+                            mnuDet.Enabled = False
+                            _Tray.Icon = My.Resources.STL_Stop
+                            _Tray.Text = "STL Servicio de Windows (Detenido)"
+                            Me.Icon = My.Resources.STL_Stop
+                    End Select
+                Catch ex As InvalidOperationException
+                End Try
             End With
         End If
     End Sub
@@ -131,13 +134,17 @@ Public Class STL_WinSvcCtl
             Cursor = Cursors.WaitCursor
             StMsg_Set("Iniciando servicio de Windows...")
             _STLSvc.Start()
-            ' ServiceController caches Status, so Refresh must run on each pass or the loop keeps
-            ' seeing the old value. The loop runs on the UI thread.
+            ' ServiceController caches Status, so Refresh must run after Start and on each pass or
+            ' the loop keeps seeing the old value. The loop runs on the UI thread, and ends when the
+            ' service falls back to Stopped.
+            _STLSvc.Refresh()
             Do While _STLSvc.Status <> ServiceProcess.ServiceControllerStatus.Running
+                If _STLSvc.Status = ServiceProcess.ServiceControllerStatus.Stopped Then Throw New InvalidOperationException("El Servicio de Windows se detuvo al iniciar.")
                 Threading.Thread.Sleep(100)
                 ' The dot count is 1 + (Rta Mod 3), always between 1 and 3. Rta = 0 gives ".", and
                 ' Rta = 5 gives "...".
                 StMsg_Set("Iniciando servicio" & StrDup(1 + (Rta Mod 3), "."))
+                Rta += 1
                 _STLSvc.Refresh()
             Loop
             StMsg_Set("Servicio de Windows iniciado.")
