@@ -82,7 +82,7 @@ Public Class CtlTests
         Using Frm As STL_WinSvcCtl = Abrir(False)
             Frm.txtPrto.Text = "9700"
             Frm.chkEsAutoIni.Checked = True
-            Frm.tooGrdCfg.PerformClick()
+            Frm.toolGrdCfg.PerformClick()
             Dim Cfg As CFG = New CFG().Dz(Path.Combine(Dir, "CFG.xml"))
             Assert.Equal("9700", Cfg.PrtoSvcW)
             Assert.True(Cfg.EsAutoIni)

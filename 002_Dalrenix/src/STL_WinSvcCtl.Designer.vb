@@ -43,7 +43,7 @@ Partial Class STL_WinSvcCtl
         Me.toolIniSvc = New System.Windows.Forms.ToolStripButton()
         Me.toolDetSvc = New System.Windows.Forms.ToolStripButton()
         Me.ToolStripSeparator7 = New System.Windows.Forms.ToolStripSeparator()
-        Me.tooGrdCfg = New System.Windows.Forms.ToolStripButton()
+        Me.toolGrdCfg = New System.Windows.Forms.ToolStripButton()
         Me.ctxTray = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.ctxIni = New System.Windows.Forms.ToolStripMenuItem()
         Me.ctxDet = New System.Windows.Forms.ToolStripMenuItem()
@@ -172,7 +172,7 @@ Partial Class STL_WinSvcCtl
         'toolMain
         '
         Me.toolMain.ImageScalingSize = New System.Drawing.Size(32, 32)
-        Me.toolMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.toolIniSvc, Me.toolDetSvc, Me.ToolStripSeparator7, Me.tooGrdCfg})
+        Me.toolMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.toolIniSvc, Me.toolDetSvc, Me.ToolStripSeparator7, Me.toolGrdCfg})
         Me.toolMain.Location = New System.Drawing.Point(0, 24)
         Me.toolMain.MaximumSize = New System.Drawing.Size(500, 48)
         Me.toolMain.MinimumSize = New System.Drawing.Size(300, 48)
@@ -203,14 +203,14 @@ Partial Class STL_WinSvcCtl
         Me.ToolStripSeparator7.Name = "ToolStripSeparator7"
         Me.ToolStripSeparator7.Size = New System.Drawing.Size(6, 48)
         '
-        'tooGrdCfg
+        'toolGrdCfg
         '
-        Me.tooGrdCfg.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
-        Me.tooGrdCfg.Image = CType(resources.GetObject("tooGrdCfg.Image"), System.Drawing.Image)
-        Me.tooGrdCfg.ImageTransparentColor = System.Drawing.Color.Magenta
-        Me.tooGrdCfg.Name = "tooGrdCfg"
-        Me.tooGrdCfg.Size = New System.Drawing.Size(36, 45)
-        Me.tooGrdCfg.Text = "Guardar configuración"
+        Me.toolGrdCfg.DisplayStyle = System.Windows.Forms.ToolStripItemDisplayStyle.Image
+        Me.toolGrdCfg.Image = CType(resources.GetObject("toolGrdCfg.Image"), System.Drawing.Image)
+        Me.toolGrdCfg.ImageTransparentColor = System.Drawing.Color.Magenta
+        Me.toolGrdCfg.Name = "toolGrdCfg"
+        Me.toolGrdCfg.Size = New System.Drawing.Size(36, 45)
+        Me.toolGrdCfg.Text = "Guardar configuración"
         '
         'ctxTray
         '
@@ -300,7 +300,7 @@ Partial Class STL_WinSvcCtl
     Friend WithEvents toolIniSvc As System.Windows.Forms.ToolStripButton
     Friend WithEvents toolDetSvc As System.Windows.Forms.ToolStripButton
     Friend WithEvents ToolStripSeparator7 As System.Windows.Forms.ToolStripSeparator
-    Friend WithEvents tooGrdCfg As System.Windows.Forms.ToolStripButton
+    Friend WithEvents toolGrdCfg As System.Windows.Forms.ToolStripButton
     Friend WithEvents ctxTray As System.Windows.Forms.ContextMenuStrip
     Friend WithEvents ctxIni As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ctxDet As System.Windows.Forms.ToolStripMenuItem

@@ -201,7 +201,7 @@ Public Class STL_WinSvcCtl
         Me.ShowInTaskbar = True
     End Sub
 
-    Private Sub tooGrdCfg_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles tooGrdCfg.Click, mnuGrdCfg.Click
+    Private Sub toolGrdCfg_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles toolGrdCfg.Click, mnuGrdCfg.Click
         Try
             ' _NomArchCfg is set in the constructor, and without it there is no file to write.
             If IsNothing(_NomArchCfg) Then Exit Sub
