@@ -38,7 +38,7 @@ Partial Class STL_WinSvcCtl
         Me.ToolStripSeparator6 = New System.Windows.Forms.ToolStripSeparator()
         Me.mnuGrdCfg = New System.Windows.Forms.ToolStripMenuItem()
         Me.ToolStripSeparator5 = New System.Windows.Forms.ToolStripSeparator()
-        Me.toolSal = New System.Windows.Forms.ToolStripMenuItem()
+        Me.mnuSal = New System.Windows.Forms.ToolStripMenuItem()
         Me.toolMain = New System.Windows.Forms.ToolStrip()
         Me.toolIniSvc = New System.Windows.Forms.ToolStripButton()
         Me.toolDetSvc = New System.Windows.Forms.ToolStripButton()
@@ -128,7 +128,7 @@ Partial Class STL_WinSvcCtl
         '
         'mnuArch
         '
-        Me.mnuArch.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuIni, Me.mnuDet, Me.ToolStripSeparator6, Me.mnuGrdCfg, Me.ToolStripSeparator5, Me.toolSal})
+        Me.mnuArch.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuIni, Me.mnuDet, Me.ToolStripSeparator6, Me.mnuGrdCfg, Me.ToolStripSeparator5, Me.mnuSal})
         Me.mnuArch.Name = "mnuArch"
         Me.mnuArch.Size = New System.Drawing.Size(60, 20)
         Me.mnuArch.Text = "&Servicio"
@@ -163,11 +163,11 @@ Partial Class STL_WinSvcCtl
         Me.ToolStripSeparator5.Name = "ToolStripSeparator5"
         Me.ToolStripSeparator5.Size = New System.Drawing.Size(190, 6)
         '
-        'toolSal
+        'mnuSal
         '
-        Me.toolSal.Name = "toolSal"
-        Me.toolSal.Size = New System.Drawing.Size(193, 22)
-        Me.toolSal.Text = "&Salir"
+        Me.mnuSal.Name = "mnuSal"
+        Me.mnuSal.Size = New System.Drawing.Size(193, 22)
+        Me.mnuSal.Text = "&Salir"
         '
         'toolMain
         '
@@ -295,7 +295,7 @@ Partial Class STL_WinSvcCtl
     Friend WithEvents ToolStripSeparator6 As System.Windows.Forms.ToolStripSeparator
     Friend WithEvents mnuGrdCfg As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ToolStripSeparator5 As System.Windows.Forms.ToolStripSeparator
-    Friend WithEvents toolSal As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSal As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents toolMain As System.Windows.Forms.ToolStrip
     Friend WithEvents toolIniSvc As System.Windows.Forms.ToolStripButton
     Friend WithEvents toolDetSvc As System.Windows.Forms.ToolStripButton

@@ -83,7 +83,7 @@ Public Class STL_WinSvcCtl
         _Tray.Visible = False
         Application.Exit()
     End Sub
-    Private Sub Sal_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles toolSal.Click, ctxSal.Click
+    Private Sub Sal_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuSal.Click, ctxSal.Click
         Sal()
     End Sub
     Private Sub Scr_Mdo()
