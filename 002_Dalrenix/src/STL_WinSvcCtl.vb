@@ -216,7 +216,7 @@ Public Class STL_WinSvcCtl
     End Sub
 
     ''' <summary>
-    ''' Edits only update _Cfg in memory. Cfg.xml is written only when the configuration is saved.
+    ''' Edits only update _Cfg in memory. CFG.xml is written only when the configuration is saved.
     ''' </summary>
     Private Sub txtPrto_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtPrto.TextChanged
         If IsNothing(_Cfg) Then Exit Sub
