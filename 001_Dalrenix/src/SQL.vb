@@ -44,14 +44,7 @@ Public Class SQL
         'va siendo procesada por el ejecutable
 
 
-        Dim CnxStrTmp As String = CnxStr
-
-        Dim nmspc As XNamespace = XNamespace.Get("")
-        Dim nmSQL As XName
-
-        nmSQL = nmspc.GetName("SQL")
-
-        Dim SntArm As XElement = New XElement(nmSQL)
+        Dim SntArm As XElement = New XElement("SQL")
 
         'Si se trata de insertar o de modificar el registro
         Dim EscInsUpd As Integer = Nothing
@@ -84,7 +77,7 @@ Public Class SQL
         'Se empieza la conversacion con la base de datos
         Using TrnsCpo As New TransactionScope()
             ' The connection is opened inside the scope, so it enlists in its transaction.
-            Using CnxSql As New SqlConnection(CnxStrTmp)
+            Using CnxSql As New SqlConnection(CnxStr)
                 Dim CmdSql As SqlCommand
                 CmdSql = New SqlCommand(SntLtt, CnxSql)
 
