@@ -632,9 +632,7 @@ Public Class STLWinSvc
     End Sub
     Private Sub RspHTTP_Escr(ByRef context As HttpListenerContext, ByVal BytArr() As Byte)
         Try
-            Dim outBuf() As Byte
-            outBuf = BytArr
-            context.Response.OutputStream.Write(outBuf, 0, outBuf.Length)
+            context.Response.OutputStream.Write(BytArr, 0, BytArr.Length)
             context.Response.StatusCode = 200
             context.Response.OutputStream.Close()
         Catch ex As Exception
